@@ -1,0 +1,8 @@
+-- Test rows beside ejemplo/datos.sql: return 4 cancelled against sale 1, return 5 of company 2,
+-- returns 6 and 7 for anular, each with serial items of its own.
+INSERT INTO DEVOLUCION (CODDEVOLUCION, CODEMPRESA, CODVENTA, NUMDEVOLUCION, ESTADO) VALUES
+    (4, 1, 1, 'X4', 1), (5, 2, NULL, 'X5', 0), (6, 1, NULL, 'X6', 0), (7, 1, NULL, 'X7', 0);
+INSERT INTO DEVOLUCIONDETALLE (CODDEVOLUCION, LINEANUMERO, CODPRODUCTO, CANTIDADDEVUELTA) VALUES (4, 1, 1, 5);
+INSERT INTO EQUIPOSSTOCK VALUES (4, 'ESN-0004', 6, 2), (5, 'ESN-0005', 7, 2);
+INSERT INTO SIMCCARDSTOCK VALUES (2, '8959501000002', 6, 2);
+INSERT INTO TPYSTOCK VALUES (2, 'TPY-0002', 6, 2);
