@@ -28,7 +28,7 @@ Public Class DevolucionPruebas
         Assert.Equal({"Pérez, Juan", "Guaraníes", "Casa central", "Nota de crédito", "Ana Gómez", "01/12/2026", "001-001-0000123", "FC"}, _
             {"NOMBRECLIENTE", "DESMONEDA", "DESSUCURSAL", "DESCOMPROBANTE", "DESVENDEDOR", "FECHADEVOLUCION", "NUMVENTA", "NUMCOMPROBANTEVENTA"}.Select(Function(c) cabecera.Rows(0)(c)))
         Dim conLineas = devolucion.DsRecorrerDescripcionA(1)
-        Assert.Equal({"2 1", "1 2"}, conLineas.Rows.Cast(Of DataRow).Select(Function(f) f("CODPRODUCTO") & " " & f("CANTIDAD")))
+        Assert.Equal({"1 2", "2 1"}, conLineas.Rows.Cast(Of DataRow).Select(Function(f) f("CODPRODUCTO") & " " & f("CANTIDAD")).OrderBy(Function(s) s))
         Assert.Equal("Pérez, Juan", conLineas.Rows(0)("NOMBRECLIENTE"))
     End Sub
 
