@@ -50,7 +50,7 @@ Public Class Servidor
                             w.Write(CByte(nombre.Length \ 2)) : w.Write(nombre) : w.Write(New Byte() {1, 0, 0, 0})
                             Done(w, 0, 0)
                         Case 1 ' SQL batch
-                            Ejecutar(cn, Encoding.Unicode.GetString(d, p, d.Length - p), New List(Of SqliteParameter), w)
+                            Ejecutar(cn, Encoding.Unicode.GetString(d, p, d.Length - p), Nothing, w)
                         Case 3 ' RPC sp_executesql: @stmt, @params, then the named values
                             p += 6
                             Dim valores As New List(Of SqliteParameter)
@@ -59,7 +59,7 @@ Public Class Servidor
                                 p += 1 + d(p) * 2
                                 valores.Add(New SqliteParameter(nombre, Valor(d, p)))
                             Loop
-                            valores.RemoveAt(1)
+                            valores.RemoveAt(1) ' the @params declaration
                             Ejecutar(cn, valores(0).Value, valores.Skip(1), w)
                         Case &HE ' transaction manager: 5 begin, 7 commit, 8 rollback
                             Dim pedido = d(p), descriptor = BitConverter.GetBytes(1L), e As New MemoryStream()
@@ -187,15 +187,16 @@ Public Class Servidor
         Dim clase(n - 1) As Char, escala(n - 1) As Byte
         For i = 0 To n - 1
             Dim c = i, t = declarado(i)
+            w.Write(0) : w.Write(CShort(9)) ' user type, nullable flags
             If t.Contains("DATE") Then
-                clase(i) = "D"c : w.Write(0) : w.Write(CShort(9)) : w.Write(New Byte() {&H6F, 8})
+                clase(i) = "D"c : w.Write(New Byte() {&H6F, 8})
             ElseIf t.Contains("CHAR") OrElse t.Contains("TEXT") OrElse filas.Any(Function(f) TypeOf f(c) Is String) Then
-                clase(i) = "S"c : w.Write(0) : w.Write(CShort(9)) : w.Write(New Byte() {&HE7, &H40, &H1F}) : w.Write(Colacion)
+                clase(i) = "S"c : w.Write(New Byte() {&HE7, &H40, &H1F}) : w.Write(Colacion)
             ElseIf t.Contains("NUM") OrElse t.Contains("DEC") OrElse filas.Any(Function(f) TypeOf f(c) Is Double) Then
                 escala(i) = filas.Where(Function(f) Not IsDBNull(f(c))).Select(Function(f) CByte((Decimal.GetBits(CDec(f(c)))(3) >> 16) And 255)).DefaultIfEmpty().Max()
-                clase(i) = "N"c : w.Write(0) : w.Write(CShort(9)) : w.Write(New Byte() {&H6C, 17, 38, escala(i)})
+                clase(i) = "N"c : w.Write(New Byte() {&H6C, 17, 38, escala(i)})
             Else
-                clase(i) = "I"c : w.Write(0) : w.Write(CShort(9)) : w.Write(New Byte() {&H26, 8})
+                clase(i) = "I"c : w.Write(New Byte() {&H26, 8})
             End If
             w.Write(CByte(r.GetName(i).Length)) : w.Write(Encoding.Unicode.GetBytes(r.GetName(i)))
         Next
