@@ -35,7 +35,7 @@ Module Ejemplo
                 Leer(devolucion.cantidad_devuelta(cabecera.Rows(0)("CODVENTA"), l("CODPRODUCTO"))))
         Next
         If cabecera.Rows.Count > 0 Then Mostrar("SaldoCliente(" & cabecera.Rows(0)("CODCLIENTE") & ")", _
-            Leer(devolucion.SaldoCliente(cabecera.Rows(0)("CODCLIENTE"), empresa, Today.ToShortDateString())))
+            Leer(devolucion.SaldoCliente(cabecera.Rows(0)("CODCLIENTE"), empresa, Today.ToString("dd/MM/yyyy"))))
     End Sub
 
     Function Leer(ByVal dr As SqlDataReader) As DataTable

@@ -169,6 +169,7 @@ Public Class Devolucion
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(sqlc)
         Finally
 
         End Try
@@ -229,7 +230,7 @@ Public Class Devolucion
             da = New SqlDataAdapter(cmd)
             da.Fill(dt)
         Catch ex As Exception
-
+            Throw
         Finally
             sqlc.Close()
             ser.Cerrar(sqlc)
@@ -253,7 +254,7 @@ Public Class Devolucion
             ' and closes it. On failure the result is Nothing.
             Return dr
         Catch ex As Exception
-
+            ser.Cerrar(sqlc)
         Finally
 
         End Try
@@ -268,13 +269,14 @@ Public Class Devolucion
         ' Each document's balance is converted with its own exchange rate. Promissory notes use
         ' their own COTIZACION1; invoice installments use the sale's COTIZACION1. For example, 100
         ' at 7000 plus 50 at 1 gives 700050. Missing parts count as 0. A client without a matching
-        ' ZONA row returns no row.
+        ' ZONA row returns no row. Only promissory notes and sales dated up to hastafecha
+        ' (dd/mm/yyyy) count.
         sql = "SELECT CL.CODCLIENTE AS CODCLIENTE , RTRIM(CL.NUMCLIENTE) AS NUMCLIENTE" & _
         ", RTRIM(CL.APELLIDO) + ' , ' + RTRIM(CL.NOMBRE) AS CLIENTE" & _
         ", RTRIM(CL.DIRECCION) AS DIRECCION" & _
         ", CL.LIMCREDITO AS LIMITECREDITO" & _
-        ", (ISNULL((SELECT SUM(P.SALDOPAGARE * P.COTIZACION1) AS SALDOPAGARE FROM PAGARE P WHERE P.CODCLIENTE = CL.CODCLIENTE), 0) " & _
-         "+ ISNULL((SELECT SUM(FC.SALDOCUOTA * V.COTIZACION1) AS SALDOFACTURA FROM FACTURACOBRAR FC, VENTAS V WHERE FC.CODVENTA = V.CODVENTA AND V.CODCLIENTE = CL.CODCLIENTE), 0)) AS SALDOCLIENTE" & _
+        ", (ISNULL((SELECT SUM(P.SALDOPAGARE * P.COTIZACION1) AS SALDOPAGARE FROM PAGARE P WHERE P.CODCLIENTE = CL.CODCLIENTE AND P.FECHAPAGARE <= CONVERT(DATETIME, @HASTAFECHA, 103)), 0) " & _
+         "+ ISNULL((SELECT SUM(FC.SALDOCUOTA * V.COTIZACION1) AS SALDOFACTURA FROM FACTURACOBRAR FC, VENTAS V WHERE FC.CODVENTA = V.CODVENTA AND V.CODCLIENTE = CL.CODCLIENTE AND V.FECHAVENTA <= CONVERT(DATETIME, @HASTAFECHA, 103)), 0)) AS SALDOCLIENTE" & _
         ", RTRIM(Z.NUMZONA) AS NUMZONA" & _
         ", RTRIM(Z.DESZONA) AS DESZONA " & _
         "FROM CLIENTES CL INNER JOIN ZONA Z ON CL.CODZONA = Z.CODZONA " & _
@@ -282,11 +284,15 @@ Public Class Devolucion
         Try
             cmd.Connection = sqlc
             cmd.CommandText = sql
+            cmd.Parameters.AddWithValue("@HASTAFECHA", hastafecha)
             dr = cmd.ExecuteReader
             ' The caller owns the open reader and must close it.
             Return dr
+        Catch ex As Exception
+            ser.Cerrar(sqlc)
+            Throw
         Finally
-
+            cmd.Parameters.Clear()
         End Try
     End Function
 

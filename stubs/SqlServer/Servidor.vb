@@ -146,6 +146,7 @@ Public Class Servidor
         If declara.Success Then sql = Regex.Replace(sql.Substring(declara.Length), declara.Groups(1).Value & "\b", declara.Groups(3).Value)
         sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
         sql = Regex.Replace(sql, "CONVERT\s*\(\s*VARCHAR\s*\(\s*10\s*\)\s*,\s*([^,()]+?)\s*,\s*103\s*\)", "strftime('%d/%m/%Y', $1)", RegexOptions.IgnoreCase)
+        sql = Regex.Replace(sql, "CONVERT\s*\(\s*DATETIME\s*,\s*([^,()]+?)\s*,\s*103\s*\)", "(substr($1, 7, 4) || '-' || substr($1, 4, 2) || '-' || substr($1, 1, 2))", RegexOptions.IgnoreCase)
         Return Regex.Replace(sql, "'\s*\+|\+\s*'", Function(m) m.Value.Replace("+", "||"))
     End Function
 
